@@ -8,6 +8,7 @@ Imports MSET2.xb_Deklaracije
 ''' </summary>
 Module Datoteka
     Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Int32, ByVal lpFileName As String) As Int32
+    Private Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Int32
     Private MyOpenConnection As OleDb.OleDbConnection
     ''' <summary>
     ''' Number of settings saves in this session, used as the suffix of a new file's proposed name,
@@ -754,6 +755,8 @@ ErrHand:
     End Function
 
     Public Sub WriteIniFile(ByVal FileName As String, ByVal SectionName As String, ByVal KeyName As String, ByVal Value As String)
+        ' Creates the file, section or key when missing; an empty KeyName writes nothing.
+        If KeyName <> "" Then WritePrivateProfileString(SectionName, KeyName, Value, LTrim(RTrim(FileName)))
     End Sub
 
     'Other
