@@ -13,6 +13,7 @@ Public Class frmNastavitve
     Public Sub New()
         Name = "frmNastavitve"
         Text = ResLang.GetString("Res20_Settings")
+        Size = New Size(640, 400)
         Grid1.Columns.Add("Key", ResLang.GetString("Res20_Key"))
         Grid1.Columns.Add("Value", ResLang.GetString("Res20_Value"))
         Grid1.Columns.Add("Text", ResLang.GetString("Res20_Text"))
@@ -61,6 +62,7 @@ Public Class frmNastavitve
         Dim Setting As objSetting = MySettings.Settings(Row.Cells("Key").Value)
         Setting.Value = CStr(Row.Cells("Value").Value)
         Row.Cells("Text").Value = Setting.Text
+        lblInfo.Text = Setting.Text
         MySettings.Changes = True
     End Sub
 

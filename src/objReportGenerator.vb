@@ -30,18 +30,17 @@ Public Class objReportGenerator
 
         Rows.Add(New String() {Res("Res87_Parameter"), Res("Res87_Limit"), Res("Res87_Value"), Res("Res87_Result")})
         For Each Param As objQualityParam In MySMA.QualityParams.OrderBy(Function(Item) Item.SortIndex)
-            Dim Limit As String = ""
+            Dim Limit As String = "", Shown As String = "", Verdict As String = ""
             Dim Value As Double
             If MyAnalyzes.MemorySett.Settings.ContainsKey(Param.LimitKey) Then Limit = MyAnalyzes.MemorySett.Settings(Param.LimitKey).Text
-            If Not Report.Values.TryGetValue(CInt(Param.Key), Value) Then
-                Rows.Add(New String() {Param.Text, Limit, "", ""})
-                Continue For
+            If Report.Values.TryGetValue(CInt(Param.Key), Value) Then
+                ' P100 is the stored value of 100; a Percent parameter is the share of time within
+                ' the standard and passes at or above its limit, any other at or below it.
+                Value = Value * 100 / Param.P100
+                Shown = Value.ToString("0.00", Culture) & " " & Param.UnitKey
+                Verdict = Res(If(If(Param.Percent, Value >= Val(Limit), Value <= Val(Limit)), "Res87_Pass", "Res87_Fail"))
             End If
-            ' P100 is the stored value of 100; a Percent parameter is the share of time within the
-            ' standard and passes at or above its limit, any other at or below it.
-            Value = Value * 100 / Param.P100
-            Dim Pass As Boolean = If(Param.Percent, Value >= Val(Limit), Value <= Val(Limit))
-            Rows.Add(New String() {Param.Text, Limit & " " & Param.UnitKey, Value.ToString("0.00", Culture) & " " & Param.UnitKey, Res(If(Pass, "Res87_Pass", "Res87_Fail"))})
+            Rows.Add(New String() {Param.Text, If(Limit = "", "", Limit & " " & Param.UnitKey), Shown, Verdict})
         Next
     End Sub
 

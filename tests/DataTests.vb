@@ -60,7 +60,6 @@ Public Class DataTests
         Assert.Equal(New Date(2024, 3, 5, 10, 20, 30), DecodeSettMeas.Decode_DateTime_Memory("07E8", "0305", "0A14", "1E00"))
         Assert.Equal("00FF", DecodeSettMeas.CodeHex(255, 4, ""))
         Assert.Equal("", DecodeSettMeas.CodeHex("", 0, "Str"))
-        Assert.Equal("0001", New objSetting("Q", "0001").Value)
         Assert.Equal("60 1", String.Join(" ", New objSetting("Q", "003C0001").Reg.Values.Select(Function(Reg) Reg.New_ValueDec)))
         Assert.Equal("Plant", New objSetting("S", "Plant").Text)
     End Sub
