@@ -41,7 +41,6 @@ Public Class clsMemory
                         Execute(Db, "INSERT INTO [" & Table & "] VALUES (" & String.Join(",", Enumerable.Repeat("?", Values.Length)) & ")", Values)
                     End If
                 Next
-                Db.Close()
             End Using
             Return True
         Catch ex As Exception

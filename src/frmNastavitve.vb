@@ -42,7 +42,6 @@ Public Class frmNastavitve
         Show()
         Activate()
         If Tree1.Nodes.Count > 0 Then Tree1.SelectedNode = Tree1.Nodes(0)
-        Call SettingGridRefresh()
     End Sub
 
     Public Sub SettingGridRefresh()
