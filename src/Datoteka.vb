@@ -137,7 +137,10 @@ Module Datoteka
         'Save Changes
         If MySettings.Changes Then
             ' Answering No cancels the open before anything is cleared.
-            If MsgSettingsNotSaved(frmNastavitve.lblSettInfo.Text) = vbNo Then Exit Function
+            If MsgSettingsNotSaved(frmNastavitve.lblSettInfo.Text) = vbNo Then
+                MDIForm1.Cursor = Cursors.Default
+                Exit Function
+            End If
         End If
 
         'Hide info, clear grid1, hide edit control
@@ -201,6 +204,9 @@ Module Datoteka
                                 If Ver <> "1.00" Then
                                     'Nepravilna oblika datoteke. Opcija ni na voljo
                                     MsgBox(ResLang.GetString("Res99_02_Err_File_09"), MsgBoxStyle.Information, MyApp.Name)
+                                    FileStream.Close()
+                                    msSettings.Close()
+                                    MDIForm1.Cursor = Cursors.Default
                                     Return False
                                 End If
                             End If
@@ -209,6 +215,9 @@ Module Datoteka
                                 If Not MySMA.Devices.ContainsKey(Device) Then
                                     'Nepravilna oblika datoteke. Opcija ni na voljo
                                     MsgBox(ResLang.GetString("Res99_02_Err_File_09"), MsgBoxStyle.Information, MyApp.Name)
+                                    FileStream.Close()
+                                    msSettings.Close()
+                                    MDIForm1.Cursor = Cursors.Default
                                     Return False
                                 End If
                             End If
@@ -279,6 +288,7 @@ Err:
             Call MdiStatusBar_Hide()
             Call MsgDatotekaNapacnaVerzija()
             MyAnalyzes.DbConnection.Close()
+            MDIForm1.Cursor = Cursors.Default
             Return False
         End If
 
@@ -403,7 +413,8 @@ Err:
         Return True
         Exit Function
 Err:
-        MyOpenConnection.Close()
+        ' Nothing when the first open of the session fails before its connection is kept.
+        If Not IsNothing(MyOpenConnection) Then MyOpenConnection.Close()
         Call MdiStatusBar_Hide()
         frmAnalize.lblInfo.Text = ""
         MDIForm1.Cursor = Cursors.Default
@@ -718,9 +729,9 @@ Err:
         Dim QualityReport As objQualityReport = frmAnalize.PageQuality.QualityReports.Reports(frmAnalize.PageQuality.SelectedReportKey)
         Dim FileNameReportNumber As String = QualityReport.ReportNumber
         ' Built from the data file's folder, a localized prefix, IzlusciNiz applied to
-        ' ReportNumber, the full ReportNumber and the data file's base name. ReportNumber
-        ' characters go into the name unchanged.
-        Dim ReportFileName As String = System.IO.Path.GetDirectoryName(MyAnalyzes.FileName) & "\" & ResLang.GetString("Res87_ReportPQ_1") & " " & Funkcije.IzlusciNiz("/", FileNameReportNumber, 1) & "_" & FileNameReportNumber & " - " & System.IO.Path.GetFileNameWithoutExtension(MyAnalyzes.FileName) & ".pdf"
+        ' ReportNumber, the full ReportNumber and the data file's base name. A "/" of
+        ' ReportNumber goes into the name as "-", so it names no folder.
+        Dim ReportFileName As String = System.IO.Path.GetDirectoryName(MyAnalyzes.FileName) & "\" & ResLang.GetString("Res87_ReportPQ_1") & " " & Funkcije.IzlusciNiz("/", FileNameReportNumber, 1) & "_" & Replace(FileNameReportNumber, "/", "-") & " - " & System.IO.Path.GetFileNameWithoutExtension(MyAnalyzes.FileName) & ".pdf"
         Dim Report As New objReportGenerator(QualityReport, frmAnalize.PageQuality.SelectedReportKey, MyApp.Language)
 
         Report.CreateReport()
@@ -1095,6 +1106,7 @@ ErrHand:
         Return True
         Exit Function
 Err:
+        If Not IsNothing(myConnection) Then myConnection.Close()
         Call MdiStatusBar_Hide()
         Call MsgNapakaFileConvert(Err.Number, Err.Description, Err.Source)
         Return False
@@ -1122,8 +1134,12 @@ Err:
             'If new opened file exists in collection
             If StackCol.Contains(FileName) Then StackCol.Remove(FileName)
 
-            'Add new element to collection
-            StackCol.Add(New ComboItem(FileName, Funkcije.DatotekaKratkoIme(FileName, 40)), FileName, 1)
+            'Add new element to collection as the first; Before needs an element to stand before
+            If StackCol.Count > 0 Then
+                StackCol.Add(New ComboItem(FileName, Funkcije.DatotekaKratkoIme(FileName, 40)), FileName, 1)
+            Else
+                StackCol.Add(New ComboItem(FileName, Funkcije.DatotekaKratkoIme(FileName, 40)), FileName)
+            End If
 
             'Remove LastElement in collection
             If StackCol.Count > 5 Then StackCol.Remove(6)

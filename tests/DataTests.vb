@@ -25,13 +25,18 @@ Public Class DataTests
                Assert.False(New clsMemory().ReadSD(NewFile("Bad.mmc", "[RecordsA]" & vbLf), Path.GetTempFileName()))
                Assert.StartsWith(ResLang.GetString("Res99_02_Err_File_08"), Messages.Single)
 
+               ' As for the first data file of a session: no connection was opened before.
+               GetType(Datoteka).GetField("MyOpenConnection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+               Assert.False(OpenDataFile(Path.GetTempFileName() & ".missing"))
+               Assert.StartsWith(ResLang.GetString("Res99_02_Err_File_01"), Messages(1))
+
                Dim Dd2 As String = OpenMmc()
                Dim Db As New OleDb.OleDbConnection("Data Source=" & Dd2)
                Db.Open()
                Call New OleDb.OleDbCommand("UPDATE Setting SET [Value]='1.0' WHERE Param='Version'", Db).ExecuteNonQuery()
                Db.Close()
                Assert.False(OpenDataFile(Dd2))
-               Assert.Equal(ResLang.GetString("Res99_02_Err_File_05"), Messages(1))
+               Assert.Equal(ResLang.GetString("Res99_02_Err_File_05"), Messages(2))
            End Sub)
     End Sub
 

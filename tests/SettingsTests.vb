@@ -19,8 +19,11 @@ Public Class SettingsTests
         Ui(Sub()
                Assert.True(OpenSettingFile(NewFile("A.msf", Msf), False))
                Dim Held As Dictionary(Of String, objSetting) = MySettings.Settings
-               Assert.False(OpenSettingFile(NewFile("V.msf", Msf.Replace("1.00", "1.0")), False))
+               Dim Wrong As String = NewFile("V.msf", Msf.Replace("1.00", "1.0"))
+               Assert.False(OpenSettingFile(Wrong, False))
+               File.WriteAllText(Wrong, Msf)
                Assert.False(OpenSettingFile(NewFile("T.msf", Msf.Replace("FPC420", "XYZ")), False))
+               Assert.Equal(Cursors.Default, Forms.MDIForm1.Cursor)
                Assert.Equal(ResLang.GetString("Res99_02_Err_File_09"), Messages(1))
                Assert.False(OpenSettingFile(NewFile("B.msf", Msf & "NoEquals" & vbCrLf), False))
                Assert.StartsWith(ResLang.GetString("Res99_02_Err_File_01"), Messages(2))
