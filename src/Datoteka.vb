@@ -357,7 +357,7 @@ Err:
         'Quality
         Const Q_Standard As String = "Q_Standard"
         Const Q_SigV_Kak As String = "Q_SigV_Kak"
-        If MyAnalyzes.MemorySett.Settings.ContainsKey("Q_Standard") Then
+        If MyAnalyzes.MemorySett.Settings.ContainsKey(Q_Standard) Then
             Dim Standard As Byte
             Dim RegWithStd As Byte = &HA4 '164
             If MyAnalyzes.MemorySett.Settings.ContainsKey(Q_SigV_Kak) Then
@@ -378,7 +378,7 @@ Err:
                 End If
             End If
 
-            MyAnalyzes.InfoPrint.Standard = MyAnalyzes.MemorySett.Settings("Q_Standard").Text
+            MyAnalyzes.InfoPrint.Standard = MyAnalyzes.MemorySett.Settings(Q_Standard).Text
         End If
         Call MdiStatusBar_Povecaj(1)
 
@@ -1207,9 +1207,9 @@ Err:
         If Not System.IO.Directory.Exists(Path) Then Return False
 
         dir = My.Computer.FileSystem.GetDirectoryInfo(Path)
-        ' Value 1 is FileAttributes.ReadOnly. Only this attribute is checked, not access rights,
-        ' and a missing folder gives False.
-        bIsReadOnly = (dir.Attributes And 1) > 0
+        ' Only the ReadOnly attribute is checked, not access rights, and a missing folder gives
+        ' False.
+        bIsReadOnly = (dir.Attributes And IO.FileAttributes.ReadOnly) > 0
 
         Return Not (bIsReadOnly)
     End Function
