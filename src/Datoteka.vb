@@ -167,12 +167,12 @@ Module Datoteka
             FileSizeBytes = FileSizeBytes - BytesRead
         End While
 
-        Dim tmp(2) As Byte
+        Dim Signature(2) As Byte
         ' The first three bytes are the signature; a file shorter than three bytes raises here and
         ' ends in Err.
-        Array.Copy(RawData, tmp, 3)
+        Array.Copy(RawData, Signature, 3)
 
-        If System.Text.Encoding.ASCII.GetString(tmp) = "FPC" Then
+        If System.Text.Encoding.ASCII.GetString(Signature) = "FPC" Then
             RawData = Converter.Converter.Convert(RawData)
             ' Content produced by Converter.Convert is passed on with CrcOK False.
             CrcOK = False
@@ -317,13 +317,13 @@ Err:
         MyAnalyzes.DateFunctions = New objDateFunctions(MyAnalyzes.MemoryType, Year(Now))
 
         ' The five arrays are parallel, and index i describes one part. E.g. index 5 is part "8"
-        ' with flag Q_Standard, length setting Q_Period, byte value 4 and table Q_Data. Parts are
+        ' with flag Q_Standard, length setting Q_Period, part type 4 and table Q_Data. Parts are
         ' keyed by these strings, not by index, and the keys are distinct, so Parts.Add never
         ' meets a duplicate.
         Dim MemoryParts As String() = {"1", "2", "3", "4", "5", "8", "7", "6"}
         Dim FlagParts As String() = {"M_Count_A", "M_Count_B", "M_Count_C", "M_Count_D", "A_Flag", "Q_Standard", "Nothing", "Q_Standard"}
         Dim FlagLengths As String() = {"M_Time_A", "M_Time_B", "M_Time_C", "M_Time_D", "Nothing", "Q_Period", "Nothing", "Nothing"}
-        Dim Bytes As String() = {"1", "1", "1", "1", "2", "4", "5", "3"}
+        Dim PartTypes As String() = {"1", "1", "1", "1", "2", "4", "5", "3"}
         Dim RepTables As String() = {"RecordsA", "RecordsB", "RecordsC", "RecordsD", "Alarms", "Q_Data", "", "Q_Report"}
 
         Dim RepParts As Byte
@@ -345,7 +345,7 @@ Err:
                 DatabaseContainsTable(MyAnalyzes.DbConnection, RepTables(RepParts)) Then
                 ' Reached only when both the flag setting and the table exist; parts "8" and "6"
                 ' share the Q_Standard flag and differ only by table.
-                Dim OneMemoryPart As New clsMemoryPart(MyAnalyzes, MemoryParts(RepParts), CByte(Bytes(RepParts)), 0, 0, 0, SelectedBytes, 0, 0, 0, 0, False)
+                Dim OneMemoryPart As New clsMemoryPart(MyAnalyzes, MemoryParts(RepParts), CByte(PartTypes(RepParts)), 0, 0, 0, SelectedBytes, 0, 0, 0, 0, False)
                 MyAnalyzes.Parts.Add(MemoryParts(RepParts), OneMemoryPart)
                 OneMemoryPart.GetRecordedParameters()
             End If
@@ -563,8 +563,8 @@ Err:
         ' the file already shown in frmAnalize, or when an existing target cannot be removed.
         On Error GoTo Err
         Dim NewName As String = FileName
-        Dim OldName As String = ""
-        Dim OpenThisFile As String = frmAnalize.lblInfo.Text
+        Dim TargetName As String = ""
+        Dim OpenedFile As String = frmAnalize.lblInfo.Text
         With MDIForm1.SaveDataDlg
             Do 'Loop if choose ReadOnly filename
                 ' Strips a known data extension so the dialog proposes the same base name, e.g.
@@ -585,28 +585,28 @@ Err:
             Loop
 
             'Datafile already opened
-            If .FileName = OpenThisFile Then
+            If .FileName = OpenedFile Then
                 Call MsgFileAlreadyOpened(.FileName)
                 Return False
             End If
 
-            OldName = .FileName
+            TargetName = .FileName
             .InitialDirectory = System.IO.Path.GetDirectoryName(.FileName)
         End With
 
         If CopyFile Then
             ' File.Copy without the overwrite flag raises on an existing target, so any old target
             ' is deleted first; if it still exists the save stops.
-            Call DeleteFile(OldName) 'Remove file if exist
-            If System.IO.File.Exists(OldName) Then
+            Call DeleteFile(TargetName) 'Remove file if exist
+            If System.IO.File.Exists(TargetName) Then
                 Call MsgNapakaFileDostop(Err.Number, Err.Description, Err.Source)
                 Return False
             End If
-            System.IO.File.Copy(FileName, OldName)
+            System.IO.File.Copy(FileName, TargetName)
         End If
 
-        If AddLastFiles Then LastFilesAdd(OldName)
-        FileName = OldName
+        If AddLastFiles Then LastFilesAdd(TargetName)
+        FileName = TargetName
         Return True
         Exit Function
 Err:
