@@ -239,7 +239,7 @@ Module Datoteka
         MySettings.OpenSettings(Device, FileName, CrcOK, SectionData, True)
         frmNastavitve.ShowSettings(FileName)
 
-        'Show MDI status bar
+        'Hide MDI status bar
         Call MdiStatusBar_Hide()
         If Not IsNothing(FileStream) Then FileStream.Close()
         If Not IsNothing(msSettings) Then msSettings.Close()
