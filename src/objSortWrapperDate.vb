@@ -1,4 +1,3 @@
-Imports System.Runtime.CompilerServices
 Imports System.Windows.Forms
 
 
